@@ -168,7 +168,7 @@ Public Class AutoUpdate
       Try
         ' Use an absolute path to the .config file.
         Dim configFile As String = _
-            System.Reflection.Assembly.GetExecutingAssembly.CodeBase.Substring(8) & ".config"
+            System.Reflection.Assembly.GetExecutingAssembly.Location & ".config"
         My.Computer.FileSystem.DeleteFile(configFile, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
 
       Catch
@@ -206,7 +206,7 @@ Public Class AutoUpdate
     ' First, determine the location of the configuration file.
     ' Use an absolute path to the .config file.
     Dim configFile As String = _
-        System.Reflection.Assembly.GetExecutingAssembly.CodeBase.Substring(8) & ".config"
+        System.Reflection.Assembly.GetExecutingAssembly.Location & ".config"
     If IO.File.Exists(configFile) AndAlso My.Computer.FileSystem.GetFileInfo(configFile).Length > 0 Then
       Return configFile
     End If
@@ -678,7 +678,7 @@ Public Class AutoUpdate
     If _ProgressUI.autoBackup.Checked Then
       ' Setup folder to store updated files.
       ' Use an absolute path to the executable.
-      Dim localFolder As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.CodeBase.Substring(8)) & "\AutoBackup\"
+      Dim localFolder As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) & "\AutoBackup\"
       Dim dstFolder As String = IO.Path.Combine(localFolder, Date.Now.ToString("yyyy-MM-dd-HHmm")) & "\"
 
       ' Gather a list of files and their backup files.

@@ -1,11 +1,6 @@
 using SyreRa.EDGE;
-using SyreRa.EDGE.BaseForms;
 using SyreRa.EDGE.Extra;
-using SyreRa.EDGE.GenericForms;
 using SyreRa.EDP;
-using SyreRa.EDP.Formats;
-using EDGE.net.Customization;
-using EDGE.net.Table_Schemas;
 using log4net;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;

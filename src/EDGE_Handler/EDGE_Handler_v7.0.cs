@@ -9,7 +9,6 @@ using System.Text;
 using System.Text.RegularExpressions;
 using SyreRa.EDP;
 using log4net;
-using SyreRa.Common.EDD.Units;
 
 public partial class EDGE_Handler : EddCustomHandler
 {
