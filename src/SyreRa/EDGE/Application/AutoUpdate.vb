@@ -885,7 +885,7 @@ Public Class AutoUpdate
   Private Shared Function UnRegAsm() As Boolean
 
     Try
-      Dim codebase As String = System.Reflection.Assembly.GetExecutingAssembly.CodeBase()
+      Dim codebase As String = System.Reflection.Assembly.GetExecutingAssembly.Location
       If codebase.StartsWith("file:///") Then
         codebase = codebase.Substring(8)
       End If
@@ -935,7 +935,7 @@ Public Class AutoUpdate
 
     Try
       If _IsRunningArcGIS10 Is Nothing Then
-        If Convert.ToDouble(GetArcGISRealVersion()) >= 9.4 Then
+        If Val(GetArcGISRealVersion()) >= 9.4 Then
           _IsRunningArcGIS10 = True
         Else
           _IsRunningArcGIS10 = False
