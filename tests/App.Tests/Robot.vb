@@ -14,12 +14,12 @@ Public Class Robot
     Private ReadOnly _Done As New HashSet(Of Form)
     Private _Log As MemoryAppender
 
-    Public Shared Function Launch(folder As String, Optional button As String = "", Optional backup As Boolean? = Nothing, Optional hold As String = Nothing) As List(Of String)
+    Public Shared Function Launch(folder As String, Optional button As String = "", Optional backup As Boolean? = Nothing) As List(Of String)
         Dim setup As New AppDomainSetup With {.ApplicationBase = folder, .ConfigurationFile = Path.Combine(folder, "App.exe.config")}
         Dim domain As AppDomain = AppDomain.CreateDomain("launcher", Nothing, setup)
         Try
             Dim other As Robot = CType(domain.CreateInstanceFromAndUnwrap(folder & "App.Tests.dll", GetType(Robot).FullName), Robot)
-            Return other.Run(button, backup, hold).ToList()
+            Return other.Run(button, backup).ToList()
         Finally
             AppDomain.Unload(domain)
         End Try
@@ -44,9 +44,9 @@ Public Class Robot
             "<add key=""updateFrequency"" value=""1"" /><add key=""lastUpdate"" value=""{3}"" /><add key=""force"" value=""{4}"" /></appSettings></configuration>", remoteFolder, userName, password, lastUpdate, force))
     End Sub
 
-    Public Function Run(button As String, backup As Boolean?, hold As String) As String()
+    Public Function Run(button As String, backup As Boolean?) As String()
         Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub() Act(button, backup, hold)
+        AddHandler timer.Tick, Sub() Act(button, backup)
         timer.Start()
         AutoUpdate.Main()
         timer.Stop()
@@ -54,7 +54,7 @@ Public Class Robot
         Return _Seen.ToArray()
     End Function
 
-    Private Sub Act(button As String, backup As Boolean?, hold As String)
+    Private Sub Act(button As String, backup As Boolean?)
         ' Logging starts once the settings are read, so that it does not read them first.
         If _Log Is Nothing Then
             _Log = New MemoryAppender
@@ -68,8 +68,8 @@ Public Class Robot
                 _Seen.Add("list: " & String.Join(",", list.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).OrderBy(Function(t) t)))
                 _Seen.Add("backup: " & box.Checked)
                 If backup.HasValue Then box.Checked = backup.Value
-                If hold IsNot Nothing Then IO.File.Open(AppDomain.CurrentDomain.BaseDirectory & hold, FileMode.Open, FileAccess.Read, FileShare.None)
-                If button.Length > 0 Then CType(form.Controls.Find(button, True)(0), Button).PerformClick()
+                ' Clicked from the message loop, as a user would, not from within this tick.
+                If button.Length > 0 Then form.BeginInvoke(New Action(AddressOf CType(form.Controls.Find(button, True)(0), Button).PerformClick))
             Else
                 ' A message box keeps its text in a field of its own under Mono.
                 Dim text = form.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
