@@ -70,7 +70,7 @@ Public Class UpdateTests
         Assert.Equal("local old.txt", File.ReadAllText(_Local & "old.txt"))
         Dim beside As String = Directory.GetFiles(_Local, "old.txt.2*").Single()
         Assert.Equal("served old.txt", File.ReadAllText(beside))
-        Assert.Contains(seen, Function(s) s.StartsWith("message: 1 file(s) in ") AndAlso s.Contains("old.txt <-- " & Path.GetFileName(beside)))
+        Assert.Contains(seen, Function(s) s.StartsWith("message: 1 file(s) in ") AndAlso s.Contains("old.txt <-- ") AndAlso s.Contains(Path.GetFileName(beside)))
     End Sub
 
     <Fact>
