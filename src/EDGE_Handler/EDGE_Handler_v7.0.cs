@@ -716,7 +716,7 @@ public partial class EDGE_Handler : EddCustomHandler
 		if (!Efd.IsCommentRow(e.Row) && IsEdge && !dr.IsNull("sys_loc_code") && !dr.IsNull("segment_type"))
 		{
 			string parent_sys_loc_code = dr["sys_loc_code"].ToString();
-			string filter = $"segment_type like '*_CAP' or segment_type like 'SOLID_WELL_RISER' or segment_type like 'PROTECTIVE_COVER' or segment_type like 'SCREEN'  and sys_loc_code='{parent_sys_loc_code.Replace("'", "''")}'";
+			string filter = $"(segment_type like '*_CAP' or segment_type like 'SOLID_WELL_RISER' or segment_type like 'PROTECTIVE_COVER' or segment_type like 'SCREEN')  and sys_loc_code='{parent_sys_loc_code.Replace("'", "''")}'";
 			DataRow[] array = dr.Table.Select(filter);
 			for (int i = 0; i < array.Length; i = checked(i + 1))
 			{
