@@ -51,7 +51,7 @@ public partial class EDGE_Handler : EddCustomHandler
     // Settings, read from the package's rt_lookup rows of type EDGE_SETTING when the handler attaches.
     private string useAdvanceActionLevels = "N";
     private bool schemaActionLevelMatrixCheck;
-    private bool populate_measured_depth_of_well = true;
+    private bool populate_measured_depth_of_well;
     private string lnaplGroupCode = "LNAPL";
     private string fldQualifierWarning = "EDGE_FLD_QUALIFIER_WARNING";
     private string equipmentActivityType = "EQUIPMENT_TEST";
