@@ -78,6 +78,7 @@ Public Class UpdateTests
         Robot.Configure(_Local, Serve(), force:=True)
         Dim seen = Robot.Launch(_Local)
         Assert.Contains("message: AutoUpdate of EDGE completed.", seen)
+        Assert.True(seen.IndexOf("window: EDGE") > seen.IndexOf("message: AutoUpdate of EDGE completed."))
         Assert.Equal("served new.txt", File.ReadAllText(_Local & "new.txt"))
     End Sub
 

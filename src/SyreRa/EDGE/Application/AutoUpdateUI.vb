@@ -48,8 +48,9 @@ Public Class AutoUpdateUI
 
     Private Sub AutoUpdateUI_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         If ForceUpdate Then
-            ' Runs on Shown so the form is visible before the buttons lock and the update starts.
-            btnUpdateNow_Click(Me, Nothing)
+            ' Posted from Shown so the form is visible, and its modal loop running, before the
+            ' buttons lock and the update starts.
+            BeginInvoke(New MethodInvoker(Sub() btnUpdateNow_Click(Me, Nothing)))
         End If
     End Sub
 
