@@ -705,6 +705,10 @@ public partial class EDGE_Handler : EddCustomHandler
                 {
                     facilityRow = Facility_ReadOnly.Rows[1];
                 }
+                else
+                {
+                    facilityRow = Facility_ReadOnly.Rows[0];
+                }
             }
             else if (Facility_ReadOnly.Rows.Count == 1 && !Efd.IsCommentRow(Facility_ReadOnly.Rows[0]))
             {

@@ -293,22 +293,25 @@ public partial class EDGE_Handler : EddCustomHandler
 			else
 			{
 				RemoveError(e.Row, e.Row.Table.Columns["corrected_dtw"], EddErrors.ERR_ATTENTION);
-				foreach (string differenceFlagCode2 in differenceFlagCodes)
+				if (array5.Length != 0)
 				{
-					int columnCount2 = Enumerable.Count(array5[0].ItemArray);
-					for (int i2 = 0; i2 < columnCount2; i2 = checked(i2 + 1))
+					foreach (string differenceFlagCode2 in differenceFlagCodes)
 					{
-						if (array5[0].ItemArray[i2].ToString().ToUpper().Equals(differenceFlagCode2.ToUpper()))
+						int columnCount2 = Enumerable.Count(array5[0].ItemArray);
+						for (int i2 = 0; i2 < columnCount2; i2 = checked(i2 + 1))
 						{
-							datumQualifierNum = Conversions.ToInteger(Regex.Match(array5[0].Table.Columns[i2].ColumnName, "\\d+").ToString());
-							datumQualifierString = "datum_qualifier_" + datumQualifierNum.ToString();
-							break;
+							if (array5[0].ItemArray[i2].ToString().ToUpper().Equals(differenceFlagCode2.ToUpper()))
+							{
+								datumQualifierNum = Conversions.ToInteger(Regex.Match(array5[0].Table.Columns[i2].ColumnName, "\\d+").ToString());
+								datumQualifierString = "datum_qualifier_" + datumQualifierNum.ToString();
+								break;
+							}
 						}
-					}
-					if (!string.IsNullOrEmpty(datumQualifierString) && datumQualifierString.Contains("datum_qualifier") && array5[0].Table.Columns.Contains(datumQualifierString))
-					{
-						RemoveError(array5[0], array5[0].Table.Columns[datumQualifierString], EddErrors.ERR_ATTENTION);
-						array5[0][datumQualifierString] = string.Empty;
+						if (!string.IsNullOrEmpty(datumQualifierString) && datumQualifierString.Contains("datum_qualifier") && array5[0].Table.Columns.Contains(datumQualifierString))
+						{
+							RemoveError(array5[0], array5[0].Table.Columns[datumQualifierString], EddErrors.ERR_ATTENTION);
+							array5[0][datumQualifierString] = string.Empty;
+						}
 					}
 				}
 			}
@@ -413,6 +416,7 @@ public partial class EDGE_Handler : EddCustomHandler
 					}
 					string cas = dataRow["cas_rn"].ToString().Trim();
 					string unit = dataRow["result_unit"].ToString().Trim();
+					outCon = double.Parse(dataRow["result_value"].ToString());
 					if (analytic_method.Length > 0)
 					{
 						analytic_method.Replace("'", "''");
@@ -428,8 +432,8 @@ public partial class EDGE_Handler : EddCustomHandler
 					if (matrix_dr.Length != 0)
 					{
 						DataRow dr = matrix_dr[0];
-						// When the result unit differs from the limit unit, the value is
-						// multiplied by the matching conversion factor. For example, 500 with
+						// When the result unit differs from the limit unit, the result is
+						// multiplied by this level's conversion factor. For example, 500 with
 						// factor 0.001 becomes 0.5, which is then compared with a range such as 1
 						// to 10. No factor clears the flag.
 						if (Operators.CompareString(unit.ToLower(), dr["unit"].ToString().ToLower(), TextCompare: false) != 0)
@@ -547,7 +551,7 @@ public partial class EDGE_Handler : EddCustomHandler
 						// Soil codes carry a depth suffix, for example "MW1-e2(0-5ft)". The index
 						// is read between "-e" and "(", so "MW1-e2(...)" gives 2 and the next soil
 						// sample becomes "MW1-e3(...)".
-						if (int.TryParse(taskCode.Substring(prefixLength, checked(taskCode.IndexOf("(", prefixLength) - prefixLength)), out var newIndex) && newIndex > maxSOIndex)
+						if (int.TryParse(taskCode.Substring(prefixLength).Split('(')[0], out var newIndex) && newIndex > maxSOIndex)
 						{
 							maxSOIndex = newIndex;
 						}

@@ -24,9 +24,8 @@ public partial class EDGE_Handler : EddCustomHandler {
 				string text = e.Row["measurement_date"].ToString();
 				DateTime result = DateTime.Now;
 				DateTime result2 = DateTime.Now;
-				// Only pre-job rows of the current task are candidates; the task code is placed in
-				// the filter without quote escaping.
-				IEnumerator enumerator = SafetyTable.Select(string.Format("{0} = '{1}' AND {2} = '{3}'", "task_code", str, "param_unit", "pre-job")).GetEnumerator();
+				// Only pre-job rows of the current task are candidates.
+				IEnumerator enumerator = SafetyTable.Select(string.Format("{0} = '{1}' AND {2} = '{3}'", "task_code", str.Replace("'", "''"), "param_unit", "pre-job")).GetEnumerator();
 				int num = 0;
 				DataRow dataRow2;
 				while (enumerator.MoveNext()) {
@@ -41,12 +40,12 @@ public partial class EDGE_Handler : EddCustomHandler {
 					break;
 				}
 				// Continues the same enumerator. A later row replaces the pick when its date is
-				// not earlier than the first row's date, so the last such row in Select order
-				// wins.
+				// not earlier than the picked row's date, so the latest row wins.
 				while (enumerator.MoveNext()) {
 					DataRow dataRow3 = (dataRow2 = enumerator.Current as DataRow);
 					if (dataRow3 != null && !string.IsNullOrEmpty(dataRow3["measurement_date"].ToString()) && DateTime.TryParse(dataRow3["measurement_date"].ToString(), out result2) && DateTime.Compare(result, result2) <= 0) {
 						dataRow = dataRow2;
+						result = result2;
 					}
 				}
 				if (dataRow != null) {
@@ -145,7 +144,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 		curr_date.ToString(format);
 		// Rows are matched on the formatted date string, so the format must match how result_date
 		// is stored, or a duplicate row is added instead of updated.
-		DataRow[] array = Efd.Tables["FieldResults_v1"].Select($"sys_loc_code='{sys_loc_code}' and sys_sample_code='{sys_sample_code}' and result_date='{curr_date.ToString(format)}' and fraction='{fraction}' and cas_rn='{casrn}'");
+		DataRow[] array = Efd.Tables["FieldResults_v1"].Select($"sys_loc_code='{sys_loc_code.Replace("'", "''")}' and sys_sample_code='{sys_sample_code.Replace("'", "''")}' and result_date='{curr_date.ToString(format)}' and fraction='{fraction}' and cas_rn='{casrn}'");
 		if (array.Length > 0) {
 			array[0]["result_value"] = value;
 			array[0]["result_unit"] = unit;
@@ -167,7 +166,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 	}
 
 	private void UpdateFieldSampleValue(string field, string sys_sample_code, string value, string unit) {
-		DataRow[] array = Efd.Tables["FieldSample_v1"].Select($"sys_sample_code='{sys_sample_code}'");
+		DataRow[] array = Efd.Tables["FieldSample_v1"].Select($"sys_sample_code='{sys_sample_code.Replace("'", "''")}'");
 		if (array.Length > 0) {
 			// Stored as display text "value unit" rather than as a number.
 			array[0][field] = value.ToString() + " " + unit;
@@ -176,7 +175,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 
 	public void RefreshPurgeValue(string casrn, string sys_loc_code, string sys_sample_code, string start_date) {
 		checked {
-			DataRow[] array = Efd.Tables["FieldResults_v1"].Select($"sys_loc_code='{sys_loc_code}' and sys_sample_code='{sys_sample_code}' and result_date<'{start_date}'  and cas_rn='{casrn}' ");
+			DataRow[] array = Efd.Tables["FieldResults_v1"].Select($"sys_loc_code='{sys_loc_code.Replace("'", "''")}' and sys_sample_code='{sys_sample_code.Replace("'", "''")}' and result_date<'{start_date}'  and cas_rn='{casrn}' ");
 			if (array.Length <= 0) {
 				return;
 			}
@@ -192,7 +191,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 	public string GetResultValueAH(string casrn, string sys_loc_code, string sys_sample_code, string fraction, DateTime curr_date) {
 		checked {
 			string format = MyDateformat + " HH:mm:ss";
-			string text = $"sys_loc_code='{sys_loc_code}' and sys_sample_code='{sys_sample_code}' and result_date='{curr_date.ToString(format)}' and fraction='{fraction}' and cas_rn='{casrn}'";
+			string text = $"sys_loc_code='{sys_loc_code.Replace("'", "''")}' and sys_sample_code='{sys_sample_code.Replace("'", "''")}' and result_date='{curr_date.ToString(format)}' and fraction='{fraction}' and cas_rn='{casrn}'";
 			DataRow[] array = Efd.Tables["FieldResults_v1"].Select(text);
 			string result;
 			if (array.Length > 0) {
@@ -207,7 +206,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 	public string GetprevResultDate(string casrn, string sys_loc_code, string sys_sample_code, string fraction, DateTime curr_date, DataRow currentDataRow) {
 		checked {
 			string format = MyDateformat + " HH:mm:ss";
-			string filterExpression = $"sys_loc_code='{sys_loc_code}' and sys_sample_code='{sys_sample_code}' and result_date<'{curr_date.ToString(format)}' and fraction='{fraction}' and cas_rn='{casrn}' ";
+			string filterExpression = $"sys_loc_code='{sys_loc_code.Replace("'", "''")}' and sys_sample_code='{sys_sample_code.Replace("'", "''")}' and result_date<'{curr_date.ToString(format)}' and fraction='{fraction}' and cas_rn='{casrn}' ";
 			// Newest first, skipping the row being edited, so the most recent earlier reading is
 			// returned.
 			DataRow[] array = Efd.Tables["FieldResults_v1"].Select(filterExpression, "result_date DESC");
@@ -226,7 +225,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 	public string GetprevResultValueAH(string casrn, string sys_loc_code, string sys_sample_code, string fraction, DateTime curr_date, DataRow currentDataRow) {
 		checked {
 			string format = MyDateformat + " HH:mm:ss";
-			string filterExpression = $"sys_loc_code='{sys_loc_code}' and sys_sample_code='{sys_sample_code}' and result_date<'{curr_date.ToString(format)}' and fraction='{fraction}' and cas_rn='{casrn}' ";
+			string filterExpression = $"sys_loc_code='{sys_loc_code.Replace("'", "''")}' and sys_sample_code='{sys_sample_code.Replace("'", "''")}' and result_date<'{curr_date.ToString(format)}' and fraction='{fraction}' and cas_rn='{casrn}' ";
 			// Same ordering and skip as GetprevResultDate, so the value and date come from the
 			// same row.
 			DataRow[] array = Efd.Tables["FieldResults_v1"].Select(filterExpression, "result_date DESC");
@@ -283,7 +282,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 					if (string.CompareOrdinal(resultValueAH2, "") != 0 && double.TryParse(resultValueAH2, out result2)) {
 						num2 = result2;
 					}
-					if (num >= 0.0 && num2 >= 0.0) {
+					if (num >= 0.0 && num2 > 0.0) {
 						// Alkalinity = 100 / sample volume * titrator reading, rounded to 3
 						// places. Example: titrator 12.5 with volume 50 gives 100 / 50 * 12.5 =
 						// 25.
@@ -373,8 +372,9 @@ public partial class EDGE_Handler : EddCustomHandler {
 					text10 = array[1];
 					string actionlevelPurge = getPurgeActionlevel(text3, primaryorsecondary).ToString().Trim();
 					string cachedActionLevel = GetCachedActionLevel(actionlevelPurge, cachedRemapInternal2, ref Efd.package);
-					DataRow[] array2 = e.Row.Table.DataSet.Tables["WaterLevel_Purge"].Select($"sys_loc_code='{text3}' and sys_sample_code='{text2}'");
+					DataRow[] array2 = e.Row.Table.DataSet.Tables["WaterLevel_Purge"].Select($"sys_loc_code='{text3.Replace("'", "''")}' and sys_sample_code='{text2.Replace("'", "''")}'");
 					string text11 = "mL";
+					bool fromLiters = false;
 					// Without a purge row or a vol_unit, the unit stays "mL/min" and startdate
 					// stays the row's own date.
 					if (array2.Length > 0 && !array2[0].IsNull("vol_unit")) {
@@ -389,10 +389,10 @@ public partial class EDGE_Handler : EddCustomHandler {
 							case "lit.":
 							case "lit":
 							case "liter":
-								// Liters are reported as "mL/min", which sends them down the x1000
-								// branch below. Gallon units keep their own name and are not
-								// scaled.
+								// Liters are reported as "mL/min" and scaled by 1000 below.
+								// Gallon units keep their own name and are not scaled.
 								value = "m" + text11 + "/min";
+								fromLiters = true;
 								break;
 							case "g":
 							case "gal.":
@@ -435,17 +435,17 @@ public partial class EDGE_Handler : EddCustomHandler {
 					}
 					if (!(num2 < 0.0) && num5 > 0) {
 						// Rate per minute is (current cumulative volume - previous) / seconds *
-						// 60. When the unit text contains "ml" or "mil", the difference is also
-						// multiplied by 1000 and rounded to a whole number. Example: 2.5 L now,
+						// 60. A volume in liters is also multiplied by 1000 and rounded to a
+						// whole number. Example: 2.5 L now,
 						// 1.0 L before, 300 s gives 1.5 * 1000 / 300 * 60 = 300 mL/min.
-						num = ((!(value.ToLower().Contains("ml") | value.ToLower().Contains("mil"))) ? global::System.Math.Round((num2 - num3) / (double)num5 * 60.0, 3) : global::System.Math.Round((num2 - num3) * 1000.0 / (double)num5 * 60.0, 0));
+						num = ((!fromLiters) ? global::System.Math.Round((num2 - num3) / (double)num5 * 60.0, 3) : global::System.Math.Round((num2 - num3) * 1000.0 / (double)num5 * 60.0, 0));
 						if (double.TryParse(text9, out result) && overallSeconds > 0) {
 							// The overall rate is total volume over the seconds from
 							// start_reading_date to the latest reading, using the same unit
 							// scaling as the interval rate.
-							num4 = ((!(value.ToLower().Contains("ml") | value.ToLower().Contains("mil"))) ? global::System.Math.Round(result / (double)overallSeconds * 60.0, 3) : global::System.Math.Round(result * 1000.0 / (double)overallSeconds * 60.0, 0));
+							num4 = ((!fromLiters) ? global::System.Math.Round(result / (double)overallSeconds * 60.0, 3) : global::System.Math.Round(result * 1000.0 / (double)overallSeconds * 60.0, 0));
 						}
-						DataRow[] array3 = e.Row.Table.DataSet.Tables["WaterLevel_Purge"].Select($"sys_loc_code='{text3}' and sys_sample_code='{text2}'");
+						DataRow[] array3 = e.Row.Table.DataSet.Tables["WaterLevel_Purge"].Select($"sys_loc_code='{text3.Replace("'", "''")}' and sys_sample_code='{text2.Replace("'", "''")}'");
 						if (array3.Length > 0) {
 							array3[0]["overall_flow_rate"] = num4.ToString();
 							DataRow currentRow = array3[0];
@@ -494,7 +494,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 					string text8 = dataRow["analytic_method"].ToString();
 					string value = dataRow["result_unit"].ToString();
 					string format = MyDateformat + " HH:mm:ss";
-					string filterExpression = $"sys_loc_code='{text3}' and sys_sample_code='{text2}' and fraction='{text4}' and cas_rn='{cachedRemapInternal}' ";
+					string filterExpression = $"sys_loc_code='{text3.Replace("'", "''")}' and sys_sample_code='{text2.Replace("'", "''")}' and fraction='{text4}' and cas_rn='{cachedRemapInternal}' ";
 					DataRow[] array = Efd.Tables["FieldResults_v1"].Select(filterExpression);
 					DataRow dataRow2 = EDPHelper.ReturnLatestRecord(array, "result_date", 1);
 					if (dataRow2 != null) {
@@ -540,7 +540,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 
 	private string getAlertPurgevalue(string sys_loc_code) {
 		string result = string.Empty;
-		DataRow[] array = Efd.Tables["Location_v1"].Select($"sys_loc_code='{sys_loc_code}'");
+		DataRow[] array = Efd.Tables["Location_v1"].Select($"sys_loc_code='{sys_loc_code.Replace("'", "''")}'");
 		if (array.Length > 0) {
 			result = array[0]["alert_purge_criteria"].ToString();
 		}

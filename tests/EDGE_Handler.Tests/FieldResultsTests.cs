@@ -56,6 +56,7 @@ public class FieldResultsTests
     [Fact]
     public void ActionLevelsFlagResultsOutsideTheirRange()
     {
+        _Host.Add("rt_lookup", "lookup_type=EDGE_ACTION_LEVEL;lookup_code=ALL;lookup_desc=");
         _Host.Add("rt_lookup", "lookup_type=EDGE_ACTION_LEVEL;lookup_code=MW02_STD;lookup_desc=MW02");
         _Host.Add("dt_action_level_parameter", "action_level_code=MW02_STD;param_code=COND;unit=uS/cm;warning_level=1000");
         _Host.Add("rt_unit_conversion_factor", "reported_unit=mS/cm;target_unit=uS/cm;conversion_factor=1000");
@@ -75,6 +76,12 @@ public class FieldResultsTests
         cond["sys_loc_code"] = "MW01";
         cond["result_unit"] = "uS/cm";
         cond["result_value"] = "1500";
+        Assert.Equal("", cond.GetColumnError("result_value"));
+        // Each level converts the result afresh: 0.5 mS/cm is below ALL's minimum, and within MW02_STD.
+        _Host.Add("dt_action_level_parameter", "action_level_code=ALL;param_code=COND;unit=uS/cm;warning_level_min=2000");
+        cond["sys_loc_code"] = "MW02";
+        cond["result_unit"] = "mS/cm";
+        cond["result_value"] = "0.5";
         Assert.Equal("", cond.GetColumnError("result_value"));
     }
 
@@ -131,7 +138,8 @@ public class FieldResultsTests
         // Without a unit the rate is given in mL/min.
         purge["vol_unit"] = DBNull.Value;
         second["result_value"] = "2.6";
-        Assert.Equal("mL/min", _Host.Rows("FieldResults_v1", "cas_rn='FLOW' and result_date='2024-03-15 10:05:00'").Single()["result_unit"]);
+        DataRow rate = _Host.Rows("FieldResults_v1", "cas_rn='FLOW' and result_date='2024-03-15 10:05:00'").Single();
+        Assert.Equal(new object[] { "0.32", "mL/min" }, new[] { rate["result_value"], rate["result_unit"] });
     }
 
     [Fact]

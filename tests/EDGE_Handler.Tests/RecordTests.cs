@@ -58,6 +58,9 @@ public class RecordTests
         _Host.Add("Facility_ReadOnly", "facility_code=F1");
         test["sys_loc_code"] = "MW01";
         Assert.Equal("F1-MW01-03152024", test["parameter_value"]);
+        _Host.Add("Facility_ReadOnly", "facility_code=F2");
+        test["sys_loc_code"] = "MW01";
+        Assert.Equal("F1-MW01-03152024", test["parameter_value"]);
     }
 
     [Fact]

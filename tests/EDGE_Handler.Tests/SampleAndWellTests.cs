@@ -29,6 +29,11 @@ public class SampleAndWellTests
         Assert.True(soil.IsNull("sys_sample_code"));
         soil["depth_unit"] = "ft";
         Assert.Equal("MW1-e1(0-5ft)", soil["sys_sample_code"]);
+        // A soil code without its depths still counts.
+        soil["sys_sample_code"] = "MW1-e3";
+        DataRow more = _Host.Add("FieldSample_v1", "task_code=T1;sys_loc_code=MW1;sample_matrix_code=SO;start_depth=5;end_depth=10");
+        more["depth_unit"] = "ft";
+        Assert.Equal("MW1-e4(5-10ft)", more["sys_sample_code"]);
     }
 
     [Fact]
@@ -99,6 +104,10 @@ public class SampleAndWellTests
         Assert.Equal("", header["datum_qualifier_2"]);
         Assert.Equal("", level.GetColumnError("corrected_dtw"));
         Assert.Equal("", header.GetColumnError("datum_qualifier_2"));
+        // Without its header row the difference is still checked.
+        _Host.Efd.Tables["Live_Logger_Data"].Rows[0]["header_id"] = "H2";
+        level["water_level_depth"] = "9.8";
+        Assert.Equal("", level.GetColumnError("corrected_dtw"));
     }
 
     [Fact]
