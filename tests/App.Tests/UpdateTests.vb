@@ -42,6 +42,9 @@ Public Class UpdateTests
         Assert.Contains("list: new.txt,old.txt,sub/,sub/in.txt", seen)
         Assert.Contains("window: EDGE", seen)
         Assert.Equal("local old.txt", File.ReadAllText(_Local & "old.txt"))
+        ' A .config without the userName key still checks the folder.
+        File.WriteAllText(_Local & "App.exe.config", File.ReadAllText(_Local & "App.exe.config").Replace("<add key=""userName"" value="""" />", ""))
+        Assert.Contains("list: new.txt,old.txt,sub/,sub/in.txt", Robot.Launch(_Local, "btnUpdateLater"))
     End Sub
 
     <Fact>

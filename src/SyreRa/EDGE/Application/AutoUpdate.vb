@@ -443,12 +443,18 @@ Public Class AutoUpdate
 
     Dim fStream As IO.FileStream = IO.File.Open(filePath, IO.FileMode.Create, IO.FileAccess.ReadWrite)
 
-    Dim len As Integer = responseStream.Read(read_buffer, 0, 4096)
+    Try
+      Dim len As Integer = responseStream.Read(read_buffer, 0, 4096)
 
-    While len > 0
-      fStream.Write(read_buffer, 0, len)
-      len = responseStream.Read(read_buffer, 0, 4096)
-    End While
+      While len > 0
+        fStream.Write(read_buffer, 0, len)
+        len = responseStream.Read(read_buffer, 0, 4096)
+      End While
+    Catch
+      fStream.Close()
+      IO.File.Delete(filePath)
+      Throw
+    End Try
 
     fStream.Close()
 
@@ -523,7 +529,7 @@ Public Class AutoUpdate
   Private Shared Sub UpdateFiles(ByVal resourceList As SortedList, ByVal remoteFolder As String, ByVal filesInUse As SortedList)
 
     Try
-      Cursor.Current = Cursors.Default
+      Cursor.Current = Cursors.WaitCursor
       Dim uri As String
       Dim res As Resource
       ' enumerate through the resources and copy the files over.
@@ -727,7 +733,7 @@ Public Class AutoUpdate
 
   Private Shared Sub AuthenticateRequest(ByVal Request As HttpWebRequest)
 
-    If userName.Length > 0 Then
+    If userName IsNot Nothing AndAlso userName.Length > 0 Then
       ' Force Basic authentication (to enable 1+ port/domain) while preventing cached credential spoofing
       'Create Credential Cache  and Network Credential for Request Credentials.  
 
@@ -789,7 +795,7 @@ Public Class AutoUpdate
 
     Try
       If IsRunningArcGIS10() Then
-        If ExecuteESRIRegAsm(String.Format("{0}{1}{0} /v {2} /p Desktop /s", Convert.ToChar(&H22), System.Reflection.Assembly.GetExecutingAssembly.Location, GetArcGISRealVersion)) = 0 Then Return True
+        If ExecuteESRIRegAsm(String.Format("{0}{1}{0} /v {2} /p Desktop /s", Convert.ToChar(&H22), IO.Path.Combine(My.Application.Info.DirectoryPath, "SyreRa.Interfaces.ArcGIS.Desktop.dll"), GetArcGISRealVersion)) = 0 Then Return True
       Else
         Return RunRegasm("SyreRa.Interfaces.ArcGIS.Desktop.dll")
       End If
@@ -805,7 +811,7 @@ Public Class AutoUpdate
 
     Try
       If IsRunningArcGIS10() Then
-        If ExecuteESRIRegAsm(String.Format("{0}{1}{0} /v {2} /p Desktop /u /s", Convert.ToChar(&H22), System.Reflection.Assembly.GetExecutingAssembly.Location, GetArcGISRealVersion)) = 0 Then Return True
+        If ExecuteESRIRegAsm(String.Format("{0}{1}{0} /v {2} /p Desktop /u /s", Convert.ToChar(&H22), IO.Path.Combine(My.Application.Info.DirectoryPath, "SyreRa.Interfaces.ArcGIS.Desktop.dll"), GetArcGISRealVersion)) = 0 Then Return True
       Else
         Return UnRegAsm()
       End If
@@ -885,7 +891,7 @@ Public Class AutoUpdate
   Private Shared Function UnRegAsm() As Boolean
 
     Try
-      Dim codebase As String = System.Reflection.Assembly.GetExecutingAssembly.Location
+      Dim codebase As String = IO.Path.Combine(My.Application.Info.DirectoryPath, "SyreRa.Interfaces.ArcGIS.Desktop.dll")
       If codebase.StartsWith("file:///") Then
         codebase = codebase.Substring(8)
       End If
