@@ -40,8 +40,8 @@ public partial class EDGE_Handler : EddCustomHandler
     }
 
     private List<ActionLevel> actionLevelsList = new List<ActionLevel>();
-    private Dictionary<string, string> aj;
-    private Dictionary<string, string> al;
+    private Dictionary<string, string> _alkCasrnCache;
+    private Dictionary<string, string> _alkUnitCache;
     private readonly Dictionary<string, string> _remapCache = new Dictionary<string, string>();
     private readonly Dictionary<string, string> _actionLevelCache = new Dictionary<string, string>();
     private int iGW;
@@ -63,7 +63,7 @@ public partial class EDGE_Handler : EddCustomHandler
     private string column_number = "1";
     // The cas_rn values that EDGE_Flow_Calc reads from the edge_alert_purge remap.
     private string VOL_PURGE = string.Empty;
-    private string Elasped_Time = string.Empty;
+    private string Elapsed_Time = string.Empty;
 
     private EddTable FieldResults_v1 => Efd.Tables["FieldResults_v1"] as EddTable;
     private EddTable FieldSample_v1 => Efd.Tables["FieldSample_v1"] as EddTable;
@@ -91,7 +91,7 @@ public partial class EDGE_Handler : EddCustomHandler
         test_type = Setting("test_type", test_type);
         column_number = Setting("column_number", column_number);
         VOL_PURGE = GetCachedRemapInternal("cas_rn", "VOL_PURGE", "edge_alert_purge", ref Efd.package);
-        Elasped_Time = GetCachedRemapInternal("cas_rn", "ELAPSED_TIME", "edge_alert_purge", ref Efd.package);
+        Elapsed_Time = GetCachedRemapInternal("cas_rn", "ELAPSED_TIME", "edge_alert_purge", ref Efd.package);
         // Action levels: rt_lookup rows of type EDGE_ACTION_LEVEL, the code in lookup_code and an
         // optional location in lookup_desc.
         actionLevelsList = Lookup("EDGE_ACTION_LEVEL").Select(r => new ActionLevel { Code = r["lookup_code"].ToString(), Location = r["lookup_desc"].ToString() }).ToList();
