@@ -120,7 +120,6 @@ public partial class EDGE_Handler : EddCustomHandler {
 
 	private void UpdateResultValue(string casrn, string sys_loc_code, string sys_sample_code, string fraction, DateTime curr_date, string value, string unit, string matrix, string remark, string task, string analytic_method) {
 		string format = MyDateformat + " HH:mm:ss";
-		curr_date.ToString(format);
 		// Rows are matched on the formatted date string, so the format must match how result_date
 		// is stored, or a duplicate row is added instead of updated.
 		DataRow[] array = Efd.Tables["FieldResults_v1"].Select($"sys_loc_code='{sys_loc_code.Replace("'", "''")}' and sys_sample_code='{sys_sample_code.Replace("'", "''")}' and result_date='{curr_date.ToString(format)}' and fraction='{fraction}' and cas_rn='{casrn}'");
@@ -148,7 +147,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 		DataRow[] array = Efd.Tables["FieldSample_v1"].Select($"sys_sample_code='{sys_sample_code.Replace("'", "''")}'");
 		if (array.Length > 0) {
 			// Stored as display text "value unit" rather than as a number.
-			array[0][field] = value.ToString() + " " + unit;
+			array[0][field] = value + " " + unit;
 		}
 	}
 
@@ -157,8 +156,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 		if (array.Length <= 0) {
 			return;
 		}
-		DataRow[] array2 = array;
-		foreach (DataRow dataRow in array2) {
+		foreach (DataRow dataRow in array) {
 			// Assigning a value to itself still raises the column-change events, so handlers
 			// recompute for readings before start_date.
 			dataRow["result_value"] = dataRow["result_value"];
@@ -185,8 +183,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 		// returned.
 		DataRow[] array = Efd.Tables["FieldResults_v1"].Select(filterExpression, "result_date DESC");
 		if (array.Length > 0) {
-			DataRow[] array2 = array;
-			foreach (DataRow dataRow in array2) {
+			foreach (DataRow dataRow in array) {
 				if (!dataRow.Equals(currentDataRow)) {
 					return dataRow["result_date"].ToString();
 				}
@@ -202,8 +199,7 @@ public partial class EDGE_Handler : EddCustomHandler {
 		// same row.
 		DataRow[] array = Efd.Tables["FieldResults_v1"].Select(filterExpression, "result_date DESC");
 		if (array.Length > 0) {
-			DataRow[] array2 = array;
-			foreach (DataRow dataRow in array2) {
+			foreach (DataRow dataRow in array) {
 				if (!dataRow.Equals(currentDataRow)) {
 					return dataRow["result_value"].ToString();
 				}
@@ -292,7 +288,6 @@ public partial class EDGE_Handler : EddCustomHandler {
 				RemoveError(e.Row, e.Row.Table.Columns["water_level_depth"], EddErrors.ConditionalMissingValue);
 			}
 		}
-		row = null;
 	}
 
 	private void EDGE_Flow_Calc(DataColumnChangeEventArgs e) {
@@ -443,44 +438,42 @@ public partial class EDGE_Handler : EddCustomHandler {
 
 	private void EDGE_Drawdown_Calc(DataColumnChangeEventArgs e) {
 		DataRow dataRow = e.Row;
-		string cachedRemapInternal = GetCachedRemapInternal("cas_rn", "DEPTH_TO_WATER", "DrawDownCalc", ref Efd.package);
-		if (string.IsNullOrEmpty(cachedRemapInternal) || dataRow.IsNull("cas_rn")) {
+		string depthCasrn = GetCachedRemapInternal("cas_rn", "DEPTH_TO_WATER", "DrawDownCalc", ref Efd.package);
+		if (string.IsNullOrEmpty(depthCasrn) || dataRow.IsNull("cas_rn")) {
 			return;
 		}
-		string cachedRemapInternal2 = GetCachedRemapInternal("cas_rn", "DRAWDOWN", "DrawDownCalc", ref Efd.package);
+		string drawdownCasrn = GetCachedRemapInternal("cas_rn", "DRAWDOWN", "DrawDownCalc", ref Efd.package);
 		try {
 			// Unlike the flow calculation, the cas_rn comparison here ignores case.
-			if (!string.IsNullOrEmpty(cachedRemapInternal2) && !dataRow.IsNull("result_value") && !dataRow.IsNull("sys_sample_code") && !dataRow.IsNull("sys_loc_code") && !dataRow.IsNull("result_date") && string.CompareOrdinal(e.Row["cas_rn"].ToString().ToLower(), cachedRemapInternal.ToLower()) == 0) {
-				string text2 = dataRow["sys_sample_code"].ToString().Trim();
-				string text3 = dataRow["sys_loc_code"].ToString().Trim();
-				string text4 = dataRow["fraction"].ToString().Trim();
-				string text5 = dataRow["sample_matrix_code"].ToString();
-				string text6 = dataRow["remark"].ToString();
-				string text7 = dataRow["task_code"].ToString();
-				string text8 = dataRow["analytic_method"].ToString();
-				string value = dataRow["result_unit"].ToString();
-				string format = MyDateformat + " HH:mm:ss";
-				string filterExpression = $"sys_loc_code='{text3.Replace("'", "''")}' and sys_sample_code='{text2.Replace("'", "''")}' and fraction='{text4}' and cas_rn='{cachedRemapInternal}' ";
+			if (!string.IsNullOrEmpty(drawdownCasrn) && !dataRow.IsNull("result_value") && !dataRow.IsNull("sys_sample_code") && !dataRow.IsNull("sys_loc_code") && !dataRow.IsNull("result_date") && string.CompareOrdinal(e.Row["cas_rn"].ToString().ToLower(), depthCasrn.ToLower()) == 0) {
+				string sysSampleCode = dataRow["sys_sample_code"].ToString().Trim();
+				string sysLocCode = dataRow["sys_loc_code"].ToString().Trim();
+				string resultFraction = dataRow["fraction"].ToString().Trim();
+				string matrix = dataRow["sample_matrix_code"].ToString();
+				string remark = dataRow["remark"].ToString();
+				string taskCode = dataRow["task_code"].ToString();
+				string analyticMethod = dataRow["analytic_method"].ToString();
+				string unit = dataRow["result_unit"].ToString();
+				string filterExpression = $"sys_loc_code='{sysLocCode.Replace("'", "''")}' and sys_sample_code='{sysSampleCode.Replace("'", "''")}' and fraction='{resultFraction}' and cas_rn='{depthCasrn}' ";
 				DataRow[] array = Efd.Tables["FieldResults_v1"].Select(filterExpression);
-				DataRow dataRow2 = EDPHelper.ReturnLatestRecord(array, "result_date", 1);
-				if (dataRow2 != null) {
-					string text9 = e.Row["result_value"].ToString();
-					string text10 = dataRow2["result_value"].ToString();
-					if (double.TryParse(text9, out double result) && double.TryParse(text10, out double result2)) {
+				DataRow previousRow = EDPHelper.ReturnLatestRecord(array, "result_date", 1);
+				if (previousRow != null) {
+					string currentText = e.Row["result_value"].ToString();
+					string previousText = previousRow["result_value"].ToString();
+					if (double.TryParse(currentText, out double currentDepth) && double.TryParse(previousText, out double previousDepth)) {
 						// Drawdown = current depth - depth from the record returned by
 						// ReturnLatestRecord, rounded to 1 place. Example: 12.46 - 10.20 =
 						// 2.26, which gives 2.3.
-						double num = result - result2;
-						num = global::System.Math.Round(num, 1);
+						double drawdown = currentDepth - previousDepth;
+						drawdown = Math.Round(drawdown, 1);
 						DateTime curr_date = Conversions.ToDate(dataRow["result_date"]);
-						UpdateResultValue(cachedRemapInternal2, text3, text2, text4, curr_date, Conversions.ToString(num), value, text5, text6, text7, text8);
+						UpdateResultValue(drawdownCasrn, sysLocCode, sysSampleCode, resultFraction, curr_date, Conversions.ToString(drawdown), unit, matrix, remark, taskCode, analyticMethod);
 					}
 				}
 			}
 		} catch (Exception ex) {
 			_Log.Error(ex.Message, ex);
 		}
-		dataRow = null;
 	}
 
 	private void EDGE_Drawdown_Calc(DataRow row) {
@@ -489,11 +482,11 @@ public partial class EDGE_Handler : EddCustomHandler {
 		}
 	}
 
-	private void UpdateFlowData(DataRow pureRow) {
-		if (pureRow != null && !pureRow.IsNull("sys_sample_code")) {
+	private void UpdateFlowData(DataRow purgeRow) {
+		if (purgeRow != null && !purgeRow.IsNull("sys_sample_code")) {
 			// Uses the earliest purge-volume row of the sample and raises the calculation through
 			// synthetic event args with no column.
-			string filterExpression = $"cas_rn = '{VOL_PURGE}' and sys_sample_code = '{pureRow["sys_sample_code"].ToString()}'";
+			string filterExpression = $"cas_rn = '{VOL_PURGE}' and sys_sample_code = '{purgeRow["sys_sample_code"].ToString()}'";
 			DataRow[] array = FieldResults_v1.Select(filterExpression, "result_date");
 			if (array.Length > 0) {
 				// EDGE_Flow_Calc returns early while loading or outside EDGE mode, so this call
