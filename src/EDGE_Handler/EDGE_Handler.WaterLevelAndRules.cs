@@ -16,11 +16,11 @@ public partial class EDGE_Handler : EddCustomHandler
 	{
 		// An existing lnapl_cas_rn is never overwritten. The first LNAPL group that lists this
 		// location as a member is used.
-		if (e.Row.IsNull("lnapl_cas_rn") && ((DataSet) Efd.package).Tables.Contains("rt_group"))
+		if (e.Row.IsNull("lnapl_cas_rn") && Efd.package.Tables.Contains("rt_group"))
 		{
-			DataRow[] array = ((DataSet) Efd.package).Tables["rt_group"].Select($"group_type = '{lnaplGroupCode}'");
+			DataRow[] array = Efd.package.Tables["rt_group"].Select($"group_type = '{lnaplGroupCode}'");
 			string strMemberCode = null;
-			if (!e.Row["sys_loc_code"].Equals((object) DBNull.Value))
+			if (!e.Row["sys_loc_code"].Equals(DBNull.Value))
 			{
 				strMemberCode = Conversions.ToString(e.Row["sys_loc_code"]);
 			}
@@ -30,7 +30,7 @@ public partial class EDGE_Handler : EddCustomHandler
 				foreach (DataRow dataRow in array2)
 				{
 					string strGroupCode = Conversions.ToString(dataRow["group_code"]);
-					if (((DataSet) Efd.package).Tables["rt_group_member"].Select($"group_code = '{strGroupCode.Replace("'", "''")}' and member_code = '{strMemberCode.Replace("'", "''")}'").Count() > 0)
+					if (Efd.package.Tables["rt_group_member"].Select($"group_code = '{strGroupCode.Replace("'", "''")}' and member_code = '{strMemberCode.Replace("'", "''")}'").Count() > 0)
 					{
 						e.Row["lnapl_cas_rn"] = strGroupCode;
 						break;
@@ -134,12 +134,12 @@ public partial class EDGE_Handler : EddCustomHandler
 		// The calibration pressure unit comes from this location's TROLL_BP row and the current
 		// pressure unit from the first WS_BAROP row. Either one falls back to PSI when its row is
 		// missing.
-		DataRow[] array = ((DataTable) Live_Logger_Ref).Select($"sys_loc_code='{e.Row["sys_loc_code"].ToString().Replace("'", "''")}' and value_parameter = '{"TROLL_BP"}'");
+		DataRow[] array = Live_Logger_Ref.Select($"sys_loc_code='{e.Row["sys_loc_code"].ToString().Replace("'", "''")}' and value_parameter = 'TROLL_BP'");
 		if (array.Length != 0)
 		{
 			barUnitSrc = Conversions.ToString(array[0]["unit1"]);
 		}
-		array = ((DataTable) Live_Logger_Ref).Select($"value_parameter = '{"WS_BAROP"}'");
+		array = Live_Logger_Ref.Select($"value_parameter = 'WS_BAROP'");
 		if (array.Length != 0)
 		{
 			barUnitDest = Conversions.ToString(array[0]["unit1"]);
@@ -149,32 +149,12 @@ public partial class EDGE_Handler : EddCustomHandler
 		double? barometricMultiplier = GetConversionFactor(barUnitSrc, barUnitSrc2);
 		if (barometricMultiplier.HasValue)
 		{
-			double? num5;
-			if (!barometricMultiplier.HasValue)
-			{
-				double? num6 = default(double?);
-				num5 = num6;
-			}
-			else
-			{
-				num5 = pressureReading * barometricMultiplier.GetValueOrDefault();
-			}
-			pressureReading = num5.Value;
+			pressureReading *= barometricMultiplier.Value;
 		}
 		barometricMultiplier = GetConversionFactor(barUnitDest, barUnitSrc2);
 		if (barometricMultiplier.HasValue)
 		{
-			double? num8;
-			if (!barometricMultiplier.HasValue)
-			{
-				double? num6 = default(double?);
-				num8 = num6;
-			}
-			else
-			{
-				num8 = barometricReading * barometricMultiplier.GetValueOrDefault();
-			}
-			barometricReading = num8.Value;
+			barometricReading *= barometricMultiplier.Value;
 		}
 		// Only the spellings listed here are recognised; any other depth unit leaves corrected_dtw
 		// unchanged.
@@ -212,18 +192,18 @@ public partial class EDGE_Handler : EddCustomHandler
 		decimal waterLevelDepth = default(decimal);
 		decimal correctedDTW = default(decimal);
 		decimal threshhold = default(decimal);
-		string barometricPressureThreshold = Conversions.ToString(string.Empty);
-		if ((object) Live_Logger_Ref == null)
+		string barometricPressureThreshold = string.Empty;
+		if (Live_Logger_Ref == null)
 		{
 			return;
 		}
-		DataRow[] array = ((DataTable) Live_Logger_Ref).Select($"value_parameter = '{"WS_BAROP"}'");
+		DataRow[] array = Live_Logger_Ref.Select($"value_parameter = 'WS_BAROP'");
 		if (array.Length != 0)
 		{
 			barometricPressureThreshold = array[0]["value3"].ToString();
 		}
 		List<string> differenceFlagCodes = new List<string>();
-		DataRow[] array2 = ((DataTable) Live_Logger_Ref).Select($"value_parameter = '{"FLAG_SERIES"}'");
+		DataRow[] array2 = Live_Logger_Ref.Select($"value_parameter = 'FLAG_SERIES'");
 		if (array2.Length == 0)
 		{
 			return;
@@ -254,7 +234,7 @@ public partial class EDGE_Handler : EddCustomHandler
 		// flagged. A difference equal to the threshold is not flagged.
 		decimal diff = Math.Abs(decimal.Subtract(waterLevelDepth, correctedDTW));
 		string rowFilter2 = $"sys_loc_code='{e.Row["sys_loc_code"].ToString().Replace("'", "''")}'";
-		DataRow[] array4 = ((DataSet) Efd).Tables["Live_Logger_Data"].Select(rowFilter2);
+		DataRow[] array4 = Efd.Tables["Live_Logger_Data"].Select(rowFilter2);
 		string headerID = string.Empty;
 		// The header is found through the first Live_Logger_Data row for this location. Without
 		// such a row nothing is set or cleared.
@@ -262,7 +242,7 @@ public partial class EDGE_Handler : EddCustomHandler
 		{
 			headerID = array4[0]["header_id"].ToString();
 			string rowFilter = $"header_id='{headerID}'";
-			DataRow[] array5 = ((DataSet) Efd).Tables["Live_Logger_Data_Header"].Select(rowFilter);
+			DataRow[] array5 = Efd.Tables["Live_Logger_Data_Header"].Select(rowFilter);
 			string datumQualifierString = string.Empty;
 			int datumQualifierNum = 0;
 			if (decimal.Compare(diff, threshhold) > 0 && array5.Length != 0)
@@ -328,7 +308,7 @@ public partial class EDGE_Handler : EddCustomHandler
 				string method_analyte = dataRow["remark"].ToString();
 				string cas_rn = dataRow["cas_rn"].ToString();
 				string criteria = $"method_analyte_group_code='{method_analyte.Replace("'", "''")}' and cas_rn='{cas_rn.Replace("'", "''")}'";
-				DataRow[] drArray = ((DataSet) Efd.package).Tables["rt_mth_anl_group_member"].Select(criteria);
+				DataRow[] drArray = Efd.package.Tables["rt_mth_anl_group_member"].Select(criteria);
 				int k = 0;
 				while (k < drArray.Length)
 				{
@@ -371,10 +351,9 @@ public partial class EDGE_Handler : EddCustomHandler
 				}
 			}
 		}
-		catch (Exception ex2)
+		catch (Exception ex)
 		{
-			Exception e2 = ex2;
-			_Log.Error(e2.Message, e2);
+			_Log.Error(ex.Message, ex);
 			RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_RESULT_VALUE);
 		}
 	}
@@ -390,112 +369,107 @@ public partial class EDGE_Handler : EddCustomHandler
 		{
 			// Without limit data, a numeric result or the required keys, any earlier attention
 			// flag is cleared rather than left stale.
-			if (!((DataSet) Efd.package).Tables.Contains("dt_action_level_parameter") || !((DataSet) Efd.package).Tables.Contains("rt_unit_conversion_factor") || ((DataSet) Efd.package).Tables["dt_action_level_parameter"].Rows.Count == 0 || actionLevelsList.Count == 0 || dataRow.IsNull("cas_rn") || dataRow.IsNull("result_value") || dataRow.IsNull("result_unit") || (schemaActionLevelMatrixCheck && dataRow.IsNull("sample_matrix_code")) || !double.TryParse(dataRow["result_value"].ToString(), out double outCon))
+			if (!Efd.package.Tables.Contains("dt_action_level_parameter") || !Efd.package.Tables.Contains("rt_unit_conversion_factor") || Efd.package.Tables["dt_action_level_parameter"].Rows.Count == 0 || actionLevelsList.Count == 0 || dataRow.IsNull("cas_rn") || dataRow.IsNull("result_value") || dataRow.IsNull("result_unit") || (schemaActionLevelMatrixCheck && dataRow.IsNull("sample_matrix_code")) || !double.TryParse(dataRow["result_value"].ToString(), out double outCon))
 			{
 				RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
 				return;
 			}
 			string locationString = dataRow["sys_loc_code"].ToString().Trim();
-			using (List<ActionLevel>.Enumerator enumerator = actionLevelsList.GetEnumerator())
+			foreach (ActionLevel level in actionLevelsList)
 			{
-				while (enumerator.MoveNext())
+				// An action level with no location applies to every location. One with a
+				// location applies only where it matches case-insensitively.
+				if (!string.IsNullOrEmpty(level.Location) && string.Compare(level.Location, locationString, true) != 0)
 				{
-					ActionLevel level = enumerator.Current;
-					// An action level with no location applies to every location. One with a
-					// location applies only where it matches case-insensitively.
-					if (!string.IsNullOrEmpty(level.Location) && string.Compare(level.Location, locationString, true) != 0)
+					continue;
+				}
+				// An action level with an empty code clears the flag and ends all further
+				// checks for this row.
+				if (Operators.CompareString(level.Code, string.Empty, TextCompare: false) == 0)
+				{
+					RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
+					return;
+				}
+				string cas = dataRow["cas_rn"].ToString().Trim();
+				string unit = dataRow["result_unit"].ToString().Trim();
+				outCon = double.Parse(dataRow["result_value"].ToString());
+				if (analytic_method.Length > 0)
+				{
+					analytic_method.Replace("'", "''");
+				}
+				StringBuilder criteriaBuilder = new StringBuilder();
+				criteriaBuilder.Append($"param_code='{cas.Replace("'", "''")}' and action_level_code='{level.Code.Replace("'", "''")}' and (warning_level is not null or warning_level_min is not null) and unit is not null and LEN(unit) > 0 ");
+				if (schemaActionLevelMatrixCheck)
+				{
+					criteriaBuilder.Append($"and matrix='{dataRow["sample_matrix_code"].ToString()}'");
+				}
+				// Only the first matching limit row is used for each action level.
+				DataRow[] matrix_dr = Efd.package.Tables["dt_action_level_parameter"].Select(criteriaBuilder.ToString());
+				if (matrix_dr.Length != 0)
+				{
+					DataRow dr = matrix_dr[0];
+					// When the result unit differs from the limit unit, the result is
+					// multiplied by this level's conversion factor. For example, 500 with
+					// factor 0.001 becomes 0.5, which is then compared with a range such as 1
+					// to 10. No factor clears the flag.
+					if (Operators.CompareString(unit.ToLower(), dr["unit"].ToString().ToLower(), TextCompare: false) != 0)
 					{
-						continue;
-					}
-					// An action level with an empty code clears the flag and ends all further
-					// checks for this row.
-					if (Operators.CompareString(level.Code, string.Empty, TextCompare: false) == 0)
-					{
-						RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
-						return;
-					}
-					string cas = dataRow["cas_rn"].ToString().Trim();
-					string unit = dataRow["result_unit"].ToString().Trim();
-					outCon = double.Parse(dataRow["result_value"].ToString());
-					if (analytic_method.Length > 0)
-					{
-						analytic_method.Replace("'", "''");
-					}
-					StringBuilder criteriaBuilder = new StringBuilder();
-					criteriaBuilder.Append($"param_code='{cas.Replace("'", "''")}' and action_level_code='{level.Code.Replace("'", "''")}' and (warning_level is not null or warning_level_min is not null) and unit is not null and LEN(unit) > 0 ");
-					if (schemaActionLevelMatrixCheck)
-					{
-						criteriaBuilder.Append($"and matrix='{dataRow["sample_matrix_code"].ToString()}'");
-					}
-					// Only the first matching limit row is used for each action level.
-					DataRow[] matrix_dr = ((DataSet) Efd.package).Tables["dt_action_level_parameter"].Select(criteriaBuilder.ToString());
-					if (matrix_dr.Length != 0)
-					{
-						DataRow dr = matrix_dr[0];
-						// When the result unit differs from the limit unit, the result is
-						// multiplied by this level's conversion factor. For example, 500 with
-						// factor 0.001 becomes 0.5, which is then compared with a range such as 1
-						// to 10. No factor clears the flag.
-						if (Operators.CompareString(unit.ToLower(), dr["unit"].ToString().ToLower(), TextCompare: false) != 0)
-						{
-							string conversionFilter = $"reported_unit='{unit.Replace("'", "''")}' and target_unit='{dr["unit"].ToString().Replace("'", "''")}'";
-							DataRow[] conversion = ((DataSet) Efd.package).Tables["rt_unit_conversion_factor"].Select(conversionFilter);
-							if (conversion.Length == 0)
-							{
-								RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
-								return;
-							}
-							double conversionFactor = double.Parse(conversion[0]["conversion_factor"].ToString());
-							outCon *= conversionFactor;
-						}
-						// Staying inside the range returns clear. Falling outside it adds
-						// ERR_ATTENTION, though a later action level may clear the flag again.
-						if (!dr.IsNull("warning_level") && !dr.IsNull("warning_level_min"))
-						{
-							double warningLevel = double.Parse(dr["warning_level"].ToString());
-							double warningLevelMin = double.Parse(dr["warning_level_min"].ToString());
-							if (outCon <= warningLevel && outCon >= warningLevelMin)
-							{
-								RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
-								return;
-							}
-						}
-						else if (!dr.IsNull("warning_level"))
-						{
-							double warningLevel2 = double.Parse(dr["warning_level"].ToString());
-							if (outCon <= warningLevel2)
-							{
-								RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
-								return;
-							}
-						}
-						else if (!dr.IsNull("warning_level_min"))
-						{
-							double warningLevelMin2 = double.Parse(dr["warning_level_min"].ToString());
-							if (outCon >= warningLevelMin2)
-							{
-								RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
-								return;
-							}
-						}
-						else
+						string conversionFilter = $"reported_unit='{unit.Replace("'", "''")}' and target_unit='{dr["unit"].ToString().Replace("'", "''")}'";
+						DataRow[] conversion = Efd.package.Tables["rt_unit_conversion_factor"].Select(conversionFilter);
+						if (conversion.Length == 0)
 						{
 							RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
 							return;
 						}
-						AddError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
+						double conversionFactor = double.Parse(conversion[0]["conversion_factor"].ToString());
+						outCon *= conversionFactor;
+					}
+					// Staying inside the range returns clear. Falling outside it adds
+					// ERR_ATTENTION, though a later action level may clear the flag again.
+					if (!dr.IsNull("warning_level") && !dr.IsNull("warning_level_min"))
+					{
+						double warningLevel = double.Parse(dr["warning_level"].ToString());
+						double warningLevelMin = double.Parse(dr["warning_level_min"].ToString());
+						if (outCon <= warningLevel && outCon >= warningLevelMin)
+						{
+							RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
+							return;
+						}
+					}
+					else if (!dr.IsNull("warning_level"))
+					{
+						double warningLevel2 = double.Parse(dr["warning_level"].ToString());
+						if (outCon <= warningLevel2)
+						{
+							RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
+							return;
+						}
+					}
+					else if (!dr.IsNull("warning_level_min"))
+					{
+						double warningLevelMin2 = double.Parse(dr["warning_level_min"].ToString());
+						if (outCon >= warningLevelMin2)
+						{
+							RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
+							return;
+						}
 					}
 					else
 					{
 						RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
+						return;
 					}
+					AddError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
+				}
+				else
+				{
+					RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
 				}
 			}
 		}
-		catch (Exception ex2)
+		catch (Exception ex)
 		{
-			Exception e2 = ex2;
-			_Log.Error(e2.Message, e2);
+			_Log.Error(ex.Message, ex);
 			RemoveError(e.Row, e.Row.Table.Columns["result_value"], EddErrors.ERR_ATTENTION);
 		}
 	}
@@ -570,7 +544,7 @@ public partial class EDGE_Handler : EddCustomHandler
 			{
 				dr["sys_sample_code"] = $"{parentSysSamCode}-e{checked(maxSOIndex + 1)}({dr["start_depth"]}-{dr["end_depth"]}{dr["depth_unit"]})";
 			}
-			else if ((int.TryParse(EDDVersion.ToString(), out var vers) && iGW == 0) & (vers > maxSO2))
+			else if ((int.TryParse(EDDVersion, out var vers) && iGW == 0) & (vers > maxSO2))
 			{
 				dr["sys_sample_code"] = $"{parentSysSamCode}-e{vers}";
 				iGW = checked(iGW + 1);
@@ -584,7 +558,7 @@ public partial class EDGE_Handler : EddCustomHandler
 		{
 			dr["sys_sample_code"] = $"{parentSysSamCode}-e1({dr["start_depth"]}-{dr["end_depth"]}{dr["depth_unit"]})";
 		}
-		else if (int.TryParse(EDDVersion.ToString(), out int version))
+		else if (int.TryParse(EDDVersion, out int version))
 		{
 			dr["sys_sample_code"] = $"{parentSysSamCode}-e{version}";
 		}
@@ -627,21 +601,20 @@ public partial class EDGE_Handler : EddCustomHandler
 			{
 				// Fills only an empty measured depth, from the first history row for this
 				// location. The depth unit is filled only if blank.
-				DataRow[] array = ((DataTable)EDGE_Historical).Select($"value_parameter='MEASURED_DEPTH' and sys_loc_code='{dataRow["sys_loc_code"].ToString().Replace("'", "''")}'");
+				DataRow[] array = EDGE_Historical.Select($"value_parameter='MEASURED_DEPTH' and sys_loc_code='{dataRow["sys_loc_code"].ToString().Replace("'", "''")}'");
 				if (array.Length != 0)
 				{
-					dataRow["measured_depth_of_well"] = RuntimeHelpers.GetObjectValue(array[0]["value"]);
+					dataRow["measured_depth_of_well"] = array[0]["value"];
 					if (!(dataRow["depth_unit"].ToString().Length > 0))
 					{
-						dataRow["depth_unit"] = RuntimeHelpers.GetObjectValue(array[0]["unit"]);
+						dataRow["depth_unit"] = array[0]["unit"];
 					}
 				}
 			}
 		}
-		catch (Exception e2)
+		catch (Exception ex)
 		{
-			Exception ex3 = e2;
-			_Log.Error(ex3.Message, ex3);
+			_Log.Error(ex.Message, ex);
 		}
 	}
 
@@ -652,26 +625,25 @@ public partial class EDGE_Handler : EddCustomHandler
 			DataRow dataRow = e.Row;
 			if (IsEdge)
 			{
-				DataRow[] array = ((DataTable)Location_v1).Select($"sys_loc_code='{dataRow["sys_loc_code"].ToString().Replace("'", "''")}'");
+				DataRow[] array = Location_v1.Select($"sys_loc_code='{dataRow["sys_loc_code"].ToString().Replace("'", "''")}'");
 				if (array.Length != 0)
 				{
 					// total_depth is copied only when populate_measured_depth_of_well is on, while
 					// screen depth is always copied when present.
 					if (!string.IsNullOrEmpty(array[0]["total_depth"].ToString()) && populate_measured_depth_of_well)
 					{
-						dataRow["total_depth_readonly"] = RuntimeHelpers.GetObjectValue(array[0]["total_depth"]);
+						dataRow["total_depth_readonly"] = array[0]["total_depth"];
 					}
 					if (!string.IsNullOrEmpty(array[0]["depth_to_top_of_screen"].ToString()))
 					{
-						dataRow["top_of_screen_readyonly"] = RuntimeHelpers.GetObjectValue(array[0]["depth_to_top_of_screen"]);
+						dataRow["top_of_screen_readyonly"] = array[0]["depth_to_top_of_screen"];
 					}
 				}
 			}
 		}
-		catch (Exception e2)
+		catch (Exception ex)
 		{
-			Exception ex3 = e2;
-			_Log.Error(ex3.Message, ex3);
+			_Log.Error(ex.Message, ex);
 		}
 	}
 
@@ -685,18 +657,17 @@ public partial class EDGE_Handler : EddCustomHandler
 			// diameter is empty, replacing any existing unit.
 			if (IsEdge && dataRow.IsNull("well_diameter"))
 			{
-				DataRow[] array = ((DataTable)EDGE_Historical).Select($"value_parameter='inner_diameter' and sys_loc_code='{loc_str.Replace("'", "''")}'");
+				DataRow[] array = EDGE_Historical.Select($"value_parameter='inner_diameter' and sys_loc_code='{loc_str.Replace("'", "''")}'");
 				if (array.Length != 0)
 				{
-					dataRow["well_diameter"] = RuntimeHelpers.GetObjectValue(array[0]["value"]);
-					dataRow["diameter_unit"] = RuntimeHelpers.GetObjectValue(array[0]["unit"]);
+					dataRow["well_diameter"] = array[0]["value"];
+					dataRow["diameter_unit"] = array[0]["unit"];
 				}
 			}
 		}
-		catch (Exception e2)
+		catch (Exception ex)
 		{
-			Exception ex3 = e2;
-			_Log.Error(ex3.Message, ex3);
+			_Log.Error(ex.Message, ex);
 		}
 	}
 
@@ -710,7 +681,7 @@ public partial class EDGE_Handler : EddCustomHandler
 		// A protective-cover segment always gets an end depth of 0.
 		if (Operators.CompareString(dr["segment_type"].ToString(), segment_PROTECTIVE_COVER, TextCompare: false) == 0)
 		{
-			dr["end_depth"] = "0".ToString();
+			dr["end_depth"] = "0";
 		}
 	}
 
