@@ -9,7 +9,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.IO;
 using System.Reflection;
-using System.Runtime.CompilerServices;
 using System.Windows.Forms;
 using LogManager = log4net.LogManager;
 
@@ -132,8 +131,8 @@ public partial class EDGE_Handler : EddCustomHandler
                                     }
                                     else if (_customSampleCodeObject is null && string.Compare(method.Name, "GetCustomSysSampleCode", true) == 0)
                                     {
-                                        _customSampleCodeObject = RuntimeHelpers.GetObjectValue(assembly.CreateInstance(type.FullName));
-                                        handlerObj = RuntimeHelpers.GetObjectValue(_customSampleCodeObject);
+                                        _customSampleCodeObject = assembly.CreateInstance(type.FullName);
+                                        handlerObj = _customSampleCodeObject;
                                     }
                                 }
 
@@ -144,8 +143,8 @@ public partial class EDGE_Handler : EddCustomHandler
                                         // Reuses the instance created for GetCustomSysSampleCode
                                         // so the same type is not instantiated twice.
                                         if (handlerObj is null)
-                                            handlerObj = RuntimeHelpers.GetObjectValue(assembly.CreateInstance(type.FullName));
-                                        _PluginHandlerObjects.Add(RuntimeHelpers.GetObjectValue(handlerObj));
+                                            handlerObj = assembly.CreateInstance(type.FullName);
+                                        _PluginHandlerObjects.Add(handlerObj);
                                     }
                                 }
                             }
@@ -156,10 +155,7 @@ public partial class EDGE_Handler : EddCustomHandler
         }
         catch (Exception ex)
         {
-            ProjectData.SetProjectError(ex);
-            Exception exception = ex;
-            _Log.Error(exception.Message, exception);
-            ProjectData.ClearProjectError();
+            _Log.Error(ex.Message, ex);
         }
     }
 
@@ -220,19 +216,19 @@ public partial class EDGE_Handler : EddCustomHandler
             // lowercase for the match.
             if (Operators.CompareString(colName, COLUMN_WELL_DEV_DATE, false) != 0)
             {
-                if (Operators.CompareString(colName, "starttime", false) != 0 && Operators.CompareString(colName, "stoptime", false) != 0)
+                if (Operators.CompareString(colName, COLUMN_WELL_DEV_START_TIME, false) != 0 && Operators.CompareString(colName, COLUMN_WELL_DEV_STOP_TIME, false) != 0)
                 {
-                    if (Operators.CompareString(colName, "totaltime", false) == 0)
+                    if (Operators.CompareString(colName, COLUMN_WELL_DEV_TOTAL_TIME, false) == 0)
                     {
                         CalculateFlowRate(e.Row);
                         CalculateFlowRateDev(e.Row);
                         CalculateTotalVolDev(e.Row);
                     }
-                    else if (Operators.CompareString(colName, "totalvol", false) == 0)
+                    else if (Operators.CompareString(colName, COLUMN_WELL_DEV_TOTAL_VOL, false) == 0)
                     {
                         CalculateFlowRate(e.Row);
                     }
-                    else if (Operators.CompareString(colName, "intervvol", false) == 0)
+                    else if (Operators.CompareString(colName, COLUMN_WELL_DEV_ITERVAL_VOL, false) == 0)
                     {
                         CalculateTotalVolDev(e.Row);
                         CalculateFlowRateDev(e.Row);
@@ -303,7 +299,7 @@ public partial class EDGE_Handler : EddCustomHandler
                         var loopTo = (short)(rowList.Count - 1);
                         for (int i = 1; i <= loopTo; i += 1)
                         {
-                            stopTime = (string)rowList[i][COLUMN_WELL_DEV_STOP_TIME].ToString();
+                            stopTime = rowList[i][COLUMN_WELL_DEV_STOP_TIME].ToString();
                             if (DateTime.TryParse(stopTime, out stopTimeParsed))
                             {
                                 // Example: a start of 08:00 and a stop of 09:30 give 90 total
@@ -320,13 +316,13 @@ public partial class EDGE_Handler : EddCustomHandler
                 startTime = eddRow[COLUMN_WELL_DEV_START_TIME].ToString();
             }
 
-            string stopTimeString = (string)eddRow[COLUMN_WELL_DEV_STOP_TIME].ToString();
+            string stopTimeString = eddRow[COLUMN_WELL_DEV_STOP_TIME].ToString();
             if (DateTime.TryParse(startTime, out var parsedStartTime) && DateTime.TryParse(stopTimeString, out var parsedStopTime))
             {
                 // For non-"R" rows startTime holds the first row's start, so this row's total runs
                 // from the first start of the date. If no start was found, startTime is empty and
                 // the parse fails, leaving the total unchanged.
-                var timeSpan = new TimeSpan(Convert.ToInt64(parsedStopTime.Ticks - parsedStartTime.Ticks));
+                var timeSpan = new TimeSpan(parsedStopTime.Ticks - parsedStartTime.Ticks);
                 eddRow[COLUMN_WELL_DEV_TOTAL_TIME] = timeSpan.TotalMinutes.ToString();
             }
         }

@@ -4,7 +4,6 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
-using System.Runtime.CompilerServices;
 using System.Text;
 using System.Text.RegularExpressions;
 using SyreRa.EDP;
@@ -76,10 +75,10 @@ public partial class EDGE_Handler : EddCustomHandler
 		{
 			return;
 		}
-		decimal paramAsDouble;
+		decimal depth;
 		// Only a numeric value of zero or less is flagged. Empty or non-numeric input clears the
 		// error.
-		if (!string.IsNullOrEmpty(e.ProposedValue.ToString()) && decimal.TryParse(Conversions.ToString(e.ProposedValue), out paramAsDouble) && decimal.Compare(paramAsDouble, decimal.Zero) <= 0)
+		if (!string.IsNullOrEmpty(e.ProposedValue.ToString()) && decimal.TryParse(Conversions.ToString(e.ProposedValue), out depth) && decimal.Compare(depth, decimal.Zero) <= 0)
 		{
 			AddError(e.Row, e.Column, EddErrors.ERR_GROUND_WATER);
 		}
