@@ -292,8 +292,8 @@ Public Class AutoUpdate
     Request.ProtocolVersion = HttpVersion.Version10
     AuthenticateRequest(Request)
 
-    Dim [WriteOnly] As String
-    [WriteOnly] = "<?xml version='1.0' encoding='utf-8' ?>" & _
+    Dim requestBody As String
+    requestBody = "<?xml version='1.0' encoding='utf-8' ?>" & _
         "<a:propfind xmlns:a='DAV:'>" & _
         "  <a:prop>" & _
         "    <a:displayname/>" & _
@@ -307,11 +307,11 @@ Public Class AutoUpdate
     Else
       Request.Headers.Add("Depth: 1")
     End If
-    Request.ContentLength = [WriteOnly].Length
+    Request.ContentLength = requestBody.Length
     Request.ContentType = "text/xml"
     Dim reqStream As System.IO.Stream = Request.GetRequestStream()
-    reqStream.Write(System.Text.Encoding.ASCII.GetBytes([WriteOnly]), 0 _
-        , System.Text.Encoding.ASCII.GetBytes([WriteOnly]).Length)
+    reqStream.Write(System.Text.Encoding.ASCII.GetBytes(requestBody), 0 _
+        , System.Text.Encoding.ASCII.GetBytes(requestBody).Length)
     reqStream.Close()
 
     Dim Response As HttpWebResponse
